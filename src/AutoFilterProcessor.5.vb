@@ -9,6 +9,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
     Implements IDisposable
 
 #Region "Members"
+    Private mintDetailID As Integer
 #End Region
 
 #Region "Filter Routine"
