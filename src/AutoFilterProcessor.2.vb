@@ -914,8 +914,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
         ' entry therefore stops the loop after earlier entries have already been filed.
         For Each itmFileAll In FileAllList
 
-            ' The domain is passed with its closing quote still attached, for example @b.com'.
-            If IsDomainIgnored(strMailSenderRootEmail, itmFileAll.userCode, itmFileAll.cnnStr) Then
+            ' The closing quote is dropped from the domain, as for the root search, so @b.com is looked up.
+            If IsDomainIgnored(Mid(strMailSenderRootEmail, 1, Len(strMailSenderRootEmail) - 1), itmFileAll.userCode, itmFileAll.cnnStr) Then
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Domain on Filer Ignore list - " & strMailSenderRootEmail)
 

@@ -229,7 +229,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             strINDAeMailWC = "Select * from AdditionalAddresseseMails where fldAF = 'Y' and fldReccType = 'CON' and fldeMail = @eMail"
             strRELAeMailWC = "Select r.* from AdditionalAddresseseMails a inner join Relate r on a.fldReccid = r.fldReference " + _
                             "where a.fldAF = 'Y' and a.fldReccType = 'REL' and a.fldeMail = @eMail"
-            strLSRoot = Mid(strTo, InStr(strTo, "@"))
+            strLSRoot = Mid(UnquoteSqlLiteral(strTo), InStr(UnquoteSqlLiteral(strTo), "@"))
             strLSRefWC = "Select * from LocalSalesNames where fldRoot = @Root"
         End If
 
@@ -433,7 +433,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If MainForm.chkRefOnly.Checked = False Then
                         'does the incoming address exist on a Local_Sales eMail address?
                         Using cmdLS = New SqlClient.SqlCommand(strLSeMailWC, cnnServerData)
-                            cmdLS.Parameters.AddWithValue("@eMail", strTo)
+                            cmdLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
                             Using drLS As SqlClient.SqlDataReader = cmdLS.ExecuteReader
                                 Do While drLS.Read
                                     iEMCountOrg += 1
@@ -449,7 +449,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         'check additonal eMail for matching addresses, set the organisation refernce, if more than one exists then just use the last one
                         'does the additional eMail address exist on the addl email address for a CLS record?
                         Using cmdCLS = New SqlClient.SqlCommand(strORGAeMailWC, cnnServerData)
-                            cmdCLS.Parameters.AddWithValue("@eMail", strTo)
+                            cmdCLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
                             Using drLS As SqlClient.SqlDataReader = cmdCLS.ExecuteReader
                                 Do While drLS.Read
                                     iEMCountOrg += 1
@@ -463,7 +463,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using cmdC = New SqlClient.SqlCommand(strConeMailWC, cnnServerData)
-                            cmdC.Parameters.AddWithValue("@eMail", strTo)
+                            cmdC.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
                             Using drC As SqlClient.SqlDataReader = cmdC.ExecuteReader
                                 Do While drC.Read
                                     iEMCountInd += 1
@@ -479,7 +479,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         'now check additonal eMail for matching addresses, set the organisation refernce, if more than one exists then just use the last one
                         'does the additional eMail address exist on the addl email address for a CLS record?
                         Using cmdCLS = New SqlClient.SqlCommand(strINDAeMailWC, cnnServerData)
-                            cmdCLS.Parameters.AddWithValue("@eMail", strTo)
+                            cmdCLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
                             Using drLS As SqlClient.SqlDataReader = cmdCLS.ExecuteReader
                                 Do While drLS.Read
                                     iEMCountInd += 1
@@ -494,7 +494,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                         'does the individual exist in a relationship that has an autofile reference with email flag set?
                         Using cmdC = New SqlClient.SqlCommand(strRelConeMailWC, cnnServerData)
-                            cmdC.Parameters.AddWithValue("@eMail", strTo)
+                            cmdC.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
                             Using drC As SqlClient.SqlDataReader = cmdC.ExecuteReader
                                 Do While drC.Read
                                     iEMCountEither += 1
@@ -513,7 +513,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         'now check additonal eMail for matching addresses, set the organisation refernce, if more than one exists then just use the last one
                         'does the additional eMail address exist on the addl email address for a CLS record?
                         Using cmdCRLS = New SqlClient.SqlCommand(strRELAeMailWC, cnnServerData)
-                            cmdCRLS.Parameters.AddWithValue("@eMail", strTo)
+                            cmdCRLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
                             Using drCRLS As SqlClient.SqlDataReader = cmdCRLS.ExecuteReader
                                 Do While drCRLS.Read
                                     iEMCountEither += 1

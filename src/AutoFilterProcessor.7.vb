@@ -111,7 +111,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             Dim strRelAAFsqlSE As String
             Dim strRootsqlSE As String
 
-            Dim strEMail As String = SqlLiteralValue(strTo)
+            Dim strEMail As String = UnquoteSqlLiteral(strTo)
 
             strAFsqlSE = "Select * from LocalSalesNames where fldAutofileInhibit = 'Y' and fldRooteMail = @eMail"
             strCSAFsqlSE = "Select * from Contacts where fldAutofileInhibit = 'Y' and fldeMail = @eMail"
@@ -119,7 +119,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             strCSAAFsqlSE = "Select * from AdditionalAddresseseMails where fldAF = 'Y' and fldReccType = 'ORG' and fldeMail = @eMail"
             strRelAFsqlSE = "Select * from AdditionalAddresseseMails where fldAF = 'Y' and fldReccType = 'CON' and fldeMail = @eMail"
             strRelAAFsqlSE = "Select r.* from AdditionalAddresseseMails a inner join Relate r on a.fldReccid = r.fldReference where a.fldAF = 'Y' and a.fldReccType = 'REL' and a.fldeMail = @eMail"
-            strRoot = Mid(strTo, InStr(strTo, "@"))
+            strRoot = Mid(strEMail, InStr(strEMail, "@"))
             strRootsqlSE = "Select * from LocalSalesNames where fldRoot = @Root"
 
             Dim i As Integer

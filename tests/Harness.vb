@@ -117,12 +117,12 @@ Public Class Harness
         Return CType(owner.GetType().GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(owner, Nothing), T)
     End Function
 
-    Public Function Check(ByVal name As String) As CheckBox
-        Return Ctl(Of CheckBox)(name)
+    Public Function Check(ByVal name As String, Optional ByVal owner As Object = Nothing) As CheckBox
+        Return Ctl(Of CheckBox)(name, owner)
     End Function
 
-    Public Function Grid(ByVal name As String) As C1.Win.C1FlexGrid.C1FlexGrid
-        Return Ctl(Of C1.Win.C1FlexGrid.C1FlexGrid)(name)
+    Public Function Grid(ByVal name As String, Optional ByVal owner As Object = Nothing) As C1.Win.C1FlexGrid.C1FlexGrid
+        Return Ctl(Of C1.Win.C1FlexGrid.C1FlexGrid)(name, owner)
     End Function
 
     Public Function Log() As List(Of String)
@@ -171,6 +171,10 @@ Public Class Harness
                 If f Is Nothing Then Return
                 t.Dispose()
                 If before IsNot Nothing Then before(f)
+                If buttonText Is Nothing Then
+                    f.Close()
+                    Return
+                End If
                 Dim b = Descendants(f).OfType(Of Button)().First(Function(x) x.Text.Replace("&", "") = buttonText)
                 b.PerformClick()
             End Sub

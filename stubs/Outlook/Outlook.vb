@@ -338,6 +338,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Function Move(ByVal DestFldr As Folder) As Object
             Dim target = System.IO.Path.Combine(DestFldr.Dir, System.IO.Path.GetFileName(FilePath))
+            If target = FilePath Then Return Me
             File.Move(FilePath, target)
             For Each f In _Application.Session.AllFolders()
                 f.Items.List.Remove(Me)
