@@ -28,6 +28,8 @@ Module Program
         End If
 
         Application.EnableVisualStyles()
+        ' Like Outlook, the host reports what an add-in's window throws and carries on.
+        AddHandler Application.ThreadException, Sub(sender, e) Console.Error.WriteLine(e.Exception)
         Dim app As New Outlook.Application(IO.Path.GetFullPath(args(0)))
         Dim addins = LoadAddins()
         For Each addin In addins

@@ -44,6 +44,9 @@ Public Class Harness
         Directory.CreateDirectory(Path.Combine(Root, "store", "Sent Items"))
         Checkboxes(chkin:=1, chkout:=1)
         AutofilerValues.boolFullDetails = False
+        ' The check boxes bound to My.Settings start from its defaults again.
+        Dim settings = GetType(frmMain).Assembly.GetType("EvolutionAutofilerZALVAVIO.My.MySettings")
+        CType(settings.GetProperty("Default").GetValue(Nothing, Nothing), Configuration.ApplicationSettingsBase).Reset()
     End Sub
 
     Private Function NewServer(ByVal name As String) As SqlServer.TdsServer
@@ -96,7 +99,7 @@ Public Class Harness
         Addin.OnConnection(App)
         Addin.OnStartupComplete()
         App.RaiseStartup()
-        Pump()
+        Pump(seconds:=0.2)
     End Sub
 
     Public ReadOnly Property Processor As AutoFilterProcessor
@@ -148,8 +151,8 @@ Public Class Harness
     Public Function Drop(ByVal folder As String, ByVal name As String, ByVal headers As String) As String
         Dim file = Path.Combine(Root, "store", folder, name)
         System.IO.File.WriteAllText(file, headers.Trim() & vbCrLf & vbCrLf & "Body" & vbCrLf)
-        Pump(Function() System.IO.File.Exists(file) AndAlso System.IO.File.ReadAllText(file).Contains("X-EntryID"))
-        Pump()
+        ' The timer takes the file in and raises its event in one tick, or moves it.
+        Pump(Function() Not System.IO.File.Exists(file) OrElse System.IO.File.ReadAllText(file).Contains("X-EntryID"))
         Return file
     End Function
 
@@ -209,8 +212,12 @@ End Class
 Public Module Ui
     Private ReadOnly work As New BlockingCollection(Of Action)
 
+    ''' <summary>What the add-in's windows threw; the host reports it and carries on.</summary>
+    Public ReadOnly Thrown As New List(Of Exception)
+
     Sub New()
         Dim t As New Thread(Sub()
+                                AddHandler Application.ThreadException, Sub(sender, e) Thrown.Add(e.Exception)
                                 For Each a In work.GetConsumingEnumerable()
                                     a()
                                 Next
@@ -224,6 +231,7 @@ Public Module Ui
         Using done As New ManualResetEventSlim
             work.Add(Sub()
                          Try
+                             Thrown.Clear()
                              Using h As New Harness(other)
                                  body(h)
                              End Using
