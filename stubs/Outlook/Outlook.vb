@@ -35,7 +35,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>Opens the session over a mail store folder and watches it for dropped files.</summary>
         Public Sub New(ByVal storeFolder As String)
-            Session = New [NameSpace](Me, storeFolder)
+            Session = New [NameSpace](storeFolder)
             pollTimer = New Timer With {.Interval = 300, .Enabled = True}
         End Sub
 
@@ -87,7 +87,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Friend ReadOnly Inbox As Folder
         Private ReadOnly sent As Folder
 
-        Friend Sub New(ByVal app As _Application, ByVal storeFolder As String)
+        Friend Sub New(ByVal storeFolder As String)
             Inbox = New Folder(Path.Combine(storeFolder, "Inbox"))
             sent = New Folder(Path.Combine(storeFolder, "Sent Items"))
         End Sub
