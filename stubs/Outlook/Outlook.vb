@@ -391,7 +391,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Private ReadOnly list As List(Of Recipient)
 
         Friend Sub New(ByVal addresses As IEnumerable(Of String()))
-            list = addresses.Select(Function(a) New Recipient(a(0), a(1))).ToList()
+            list = addresses.Select(Function(a) New Recipient(a(1))).ToList()
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -408,11 +408,9 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Recipient
-        Public ReadOnly Property Name As String
         Public ReadOnly Property AddressEntry As AddressEntry
 
-        Friend Sub New(ByVal name As String, ByVal address As String)
-            Me.Name = name
+        Friend Sub New(ByVal address As String)
             AddressEntry = New AddressEntry(address)
         End Sub
     End Class
