@@ -221,6 +221,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             End If
         End If
 
+        Dim strEMail As String = UnquoteSqlLiteral(strTo)
         If MainForm.chkRefOnly.Checked = False Then
             strLSeMailWC = "Select * from LocalSalesNames where fldAutofileInhibit = 'Y' and fldRooteMail = @eMail"
             strConeMailWC = "Select * from Contacts where fldAutofileInhibit = 'Y' and fldeMail = @eMail"
@@ -229,7 +230,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             strINDAeMailWC = "Select * from AdditionalAddresseseMails where fldAF = 'Y' and fldReccType = 'CON' and fldeMail = @eMail"
             strRELAeMailWC = "Select r.* from AdditionalAddresseseMails a inner join Relate r on a.fldReccid = r.fldReference " + _
                             "where a.fldAF = 'Y' and a.fldReccType = 'REL' and a.fldeMail = @eMail"
-            strLSRoot = Mid(UnquoteSqlLiteral(strTo), InStr(UnquoteSqlLiteral(strTo), "@"))
+            strLSRoot = Mid(strEMail, InStr(strEMail, "@"))
             strLSRefWC = "Select * from LocalSalesNames where fldRoot = @Root"
         End If
 
@@ -433,7 +434,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If MainForm.chkRefOnly.Checked = False Then
                         'does the incoming address exist on a Local_Sales eMail address?
                         Using cmdLS = New SqlClient.SqlCommand(strLSeMailWC, cnnServerData)
-                            cmdLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
+                            cmdLS.Parameters.AddWithValue("@eMail", strEMail)
                             Using drLS As SqlClient.SqlDataReader = cmdLS.ExecuteReader
                                 Do While drLS.Read
                                     iEMCountOrg += 1
@@ -449,7 +450,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         'check additonal eMail for matching addresses, set the organisation refernce, if more than one exists then just use the last one
                         'does the additional eMail address exist on the addl email address for a CLS record?
                         Using cmdCLS = New SqlClient.SqlCommand(strORGAeMailWC, cnnServerData)
-                            cmdCLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
+                            cmdCLS.Parameters.AddWithValue("@eMail", strEMail)
                             Using drLS As SqlClient.SqlDataReader = cmdCLS.ExecuteReader
                                 Do While drLS.Read
                                     iEMCountOrg += 1
@@ -463,7 +464,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using cmdC = New SqlClient.SqlCommand(strConeMailWC, cnnServerData)
-                            cmdC.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
+                            cmdC.Parameters.AddWithValue("@eMail", strEMail)
                             Using drC As SqlClient.SqlDataReader = cmdC.ExecuteReader
                                 Do While drC.Read
                                     iEMCountInd += 1
@@ -479,7 +480,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         'now check additonal eMail for matching addresses, set the organisation refernce, if more than one exists then just use the last one
                         'does the additional eMail address exist on the addl email address for a CLS record?
                         Using cmdCLS = New SqlClient.SqlCommand(strINDAeMailWC, cnnServerData)
-                            cmdCLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
+                            cmdCLS.Parameters.AddWithValue("@eMail", strEMail)
                             Using drLS As SqlClient.SqlDataReader = cmdCLS.ExecuteReader
                                 Do While drLS.Read
                                     iEMCountInd += 1
@@ -494,7 +495,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                         'does the individual exist in a relationship that has an autofile reference with email flag set?
                         Using cmdC = New SqlClient.SqlCommand(strRelConeMailWC, cnnServerData)
-                            cmdC.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
+                            cmdC.Parameters.AddWithValue("@eMail", strEMail)
                             Using drC As SqlClient.SqlDataReader = cmdC.ExecuteReader
                                 Do While drC.Read
                                     iEMCountEither += 1
@@ -513,7 +514,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         'now check additonal eMail for matching addresses, set the organisation refernce, if more than one exists then just use the last one
                         'does the additional eMail address exist on the addl email address for a CLS record?
                         Using cmdCRLS = New SqlClient.SqlCommand(strRELAeMailWC, cnnServerData)
-                            cmdCRLS.Parameters.AddWithValue("@eMail", UnquoteSqlLiteral(strTo))
+                            cmdCRLS.Parameters.AddWithValue("@eMail", strEMail)
                             Using drCRLS As SqlClient.SqlDataReader = cmdCRLS.ExecuteReader
                                 Do While drCRLS.Read
                                     iEMCountEither += 1

@@ -65,7 +65,13 @@ Public Class RuleTests
                    Dim two = h.Drop("Inbox", "6.eml", MailFrom("both@two.example", "Both"))
                    Assert.Equal("2 matches - Not filed", Billing(two))
                    Assert.Equal("IO*NONE*2", Harness.Header(two, "X-Mileage"))
-                   Assert.Equal({"CON1", "CON1", "ORG2", "ORG1", "ORG1"}, Details(h, "Acme"))
+                   ' the domain root of a sent mail's recipient, and of a To/CC address
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out").Replace("To: me@acme.example", "To: new@client.example"))
+                   Assert.Equal("Filed No Contact ACME01 :", Billing(sent))
+                   h.Check("chkToCC").Checked = True
+                   Dim cc = h.Drop("Inbox", "7.eml", MailFrom("nobody@x.example", "Cc").Replace("To: me@acme.example", "To: other@client.example"))
+                   Assert.Equal("Filed No Contact ACME01 :", Billing(cc))
+                   Assert.Equal({"CON1", "CON1", "ORG2", "ORG1", "ORG1", "ORG1", "ORG1"}, Details(h, "Acme"))
                    Assert.Empty(Details(h, "Beta"))
                End Sub)
     End Sub
