@@ -8,9 +8,9 @@ Public Class RuleTests
     Private Shared minute As Integer
 
     ''' <summary>A mail's headers, each with a Date of its own so that none is already filed.</summary>
-    Public Shared Function MailFrom(ByVal sender As String, ByVal subject As String, Optional ByVal extra As String = "") As String
+    Public Shared Function MailFrom(ByVal sender As String, ByVal subject As String, Optional ByVal extra As String = "", Optional ByVal recipients As String = "me@acme.example") As String
         minute += 1
-        Return "From: " & sender & vbCrLf & "To: me@acme.example" & vbCrLf & "Subject: " & subject & vbCrLf &
+        Return "From: " & sender & vbCrLf & "To: " & recipients & vbCrLf & "Subject: " & subject & vbCrLf &
                "Date: Tue, 01 Dec 2026 10:" & (minute Mod 60).ToString("00") & ":00 +0000" & If(extra = "", "", vbCrLf & extra)
     End Function
 
@@ -31,7 +31,7 @@ Public Class RuleTests
                        Dim file = h.Drop("Inbox", subject.GetHashCode() & ".eml", MailFrom("buyer@client.example", subject))
                        Assert.Null(Billing(file))
                    Next
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "[PRIVATE] hello").Replace("To: me@acme.example", "To: buyer@client.example"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "[PRIVATE] hello", recipients:="buyer@client.example"))
                    Assert.Null(Billing(sent))
                    Assert.Empty(Details(h, "Acme"))
                End Sub)
@@ -66,10 +66,10 @@ Public Class RuleTests
                    Assert.Equal("2 matches - Not filed", Billing(two))
                    Assert.Equal("IO*NONE*2", Harness.Header(two, "X-Mileage"))
                    ' the domain root of a sent mail's recipient, and of a To/CC address
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out").Replace("To: me@acme.example", "To: new@client.example"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out", recipients:="new@client.example"))
                    Assert.Equal("Filed No Contact ACME01 :", Billing(sent))
                    h.Check("chkToCC").Checked = True
-                   Dim cc = h.Drop("Inbox", "7.eml", MailFrom("nobody@x.example", "Cc").Replace("To: me@acme.example", "To: other@client.example"))
+                   Dim cc = h.Drop("Inbox", "7.eml", MailFrom("nobody@x.example", "Cc", recipients:="other@client.example"))
                    Assert.Equal("Filed No Contact ACME01 :", Billing(cc))
                    Assert.Equal({"CON1", "CON1", "ORG2", "ORG1", "ORG1", "ORG1", "ORG1"}, Details(h, "Acme"))
                    Assert.Empty(Details(h, "Beta"))
@@ -87,7 +87,7 @@ Public Class RuleTests
                    Assert.Equal("Filed CON07 :", Billing(h.Drop("Inbox", "2.eml", MailFrom("447700900999@txtlocal.co.uk", "SMS"))))
                    Assert.Equal("No matches - Not filed", Billing(h.Drop("Inbox", "3.eml", MailFrom("07700900999@txtlocal.co.uk", "SMS"))))
                    ' a sent SMS to the same numbers
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Text").Replace("To: me@acme.example", "To: 15551234@txtlocal.co.uk"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Text", recipients:="15551234@txtlocal.co.uk"))
                    Assert.Equal("Filed ACME01 '15551234@txtlocal.co.uk':", Billing(sent))
                End Sub)
     End Sub
@@ -107,7 +107,7 @@ Public Class RuleTests
                    Assert.Equal("Filed CON2 :", Billing(h.Drop("Inbox", "2.eml", MailFrom("cc@rel.example", "b"))))
                    Assert.Equal("Filed ORG2 :", Billing(h.Drop("Inbox", "3.eml", MailFrom("co@rel.example", "c"))))
                    Assert.Equal("Filed ORG1 :", Billing(h.Drop("Inbox", "4.eml", MailFrom("oc@rel.example", "d"))))
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "e").Replace("To: me@acme.example", "To: cc@rel.example"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "e", recipients:="cc@rel.example"))
                    Assert.Equal("Filed CON1 'cc@rel.example': Filed CON2 'cc@rel.example':", Billing(sent))
                    Assert.Equal({"ORG1", "ORG2", "CON1", "CON2", "ORG2", "ORG1", "CON1", "CON2"}, Details(h, "Acme"))
                End Sub)
@@ -122,11 +122,11 @@ Public Class RuleTests
                    Dim plain = h.Drop("Inbox", "1.eml", MailFrom("buyer@client.example", "No code"))
                    Assert.Equal("No matching Ref - Not filed", Billing(plain))
                    Assert.Equal("Filed ACME01 :", Billing(h.Drop("Inbox", "2.eml", MailFrom("buyer@client.example", "Code <ACME01>"))))
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out").Replace("To: me@acme.example", "To: buyer@client.example"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out", recipients:="buyer@client.example"))
                    Assert.Equal("No matching ref found - Not filed:", Billing(sent))
                    h.Check("chkTest").Checked = True
                    Dim test = h.Drop("Inbox", "3.eml", MailFrom("buyer@client.example", "Test <ACME01>"))
-                   Dim testSent = h.Drop("Sent Items", "t.eml", MailFrom("me@acme.example", "Out <ACME01>").Replace("To: me@acme.example", "To: buyer@client.example"))
+                   Dim testSent = h.Drop("Sent Items", "t.eml", MailFrom("me@acme.example", "Out <ACME01>", recipients:="buyer@client.example"))
                    Assert.Null(Billing(test))
                    Assert.Null(Billing(testSent))
                    Assert.Contains("New eMail Received - Test <ACME01>", h.Log())
@@ -155,7 +155,7 @@ Public Class RuleTests
                    Assert.Equal("2", CStr(h.Query("Acme", "SELECT fldLastAttNo FROM ATTACHNOS WHERE fldReccType = 'ORG'").Single()(0)))
                    Assert.True(File.Exists(Path.Combine(h.Root, "atts", "Acme", "ORG-1", "1-2.msg")))
                    ' a sent item filed on an account is not filed there again
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out").Replace("To: me@acme.example", "To: buyer@client.example"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out", recipients:="buyer@client.example"))
                    Dim again = Path.Combine(h.Root, "store", "Sent Items", "again.eml")
                    File.WriteAllText(again, File.ReadAllText(sent).Replace("X-BillingInformation", "X-Old"))
                    Harness.Pump(Function() h.Log().Contains("Not Filed as already filed on this account - matched on EntryID"))
@@ -193,7 +193,7 @@ Public Class RuleTests
                                  "INSERT INTO Details (fldReccType, fldReccID, fldComplete, fldFilePath) VALUES ('ORG', 1, 'C', 'x.msg')")
                    h.Start()
                    h.Check("chkFull").Checked = True
-                   Dim sent = Function(name As String, mileage As String) h.Drop("Sent Items", name, MailFrom("me@acme.example", name).Replace("To: me@acme.example", "To: x@y.example") & vbCrLf & "X-Mileage: " & mileage)
+                   Dim sent = Function(name As String, mileage As String) h.Drop("Sent Items", name, MailFrom("me@acme.example", name, "X-Mileage: " & mileage, "x@y.example"))
                    ' completed: forwarded from the history, so filed as new
                    Dim done = sent("done", "EV*Acme*1")
                    Assert.Contains("This is an old mail that has been forwarded from the history - Process as new", h.Log())
@@ -234,7 +234,7 @@ Public Class RuleTests
                    h.Sql("Acme", "INSERT INTO Contacts (fldLOReference, fldAutofileInhibit, fldeMail) VALUES ('C1', 'Y', 'dup@x.example')")
                    h.Sql("Beta", "INSERT INTO Contacts (fldLOReference, fldAutofileInhibit, fldeMail) VALUES ('C2', 'Y', 'dup@x.example')")
                    h.Start()
-                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out").Replace("To: me@acme.example", "To: nobody@x.example, dup@x.example"))
+                   Dim sent = h.Drop("Sent Items", "s.eml", MailFrom("me@acme.example", "Out", recipients:="nobody@x.example, dup@x.example"))
                    Assert.Equal("No match 'nobody@x.example' - Not filed: 2 matches 'dup@x.example' - Not filed:", Billing(sent))
                    Assert.Equal("OO*NONE: OO*NONE*2:", Harness.Header(sent, "X-Mileage"))
                    Assert.Equal("No matches - Not filed", Billing(h.Drop("Inbox", "1.eml", MailFrom("nobody@x.example", "In"))))
