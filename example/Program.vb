@@ -38,7 +38,12 @@ Module Program
         For Each addin In addins
             addin.OnStartupComplete()
         Next
-        app.RaiseStartup()
+        Try
+            app.RaiseStartup()
+        Catch ex As Exception
+            ' Raised before the message loop, so ThreadException does not see it: reported the same way.
+            Console.Error.WriteLine(ex)
+        End Try
 
         Dim windows = Application.OpenForms.Cast(Of Form)().ToList()
         For Each window In windows
