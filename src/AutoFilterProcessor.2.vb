@@ -96,7 +96,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Dim intEMailSearchCountRelationship As Integer
         Dim intRootSearchCounter As Integer
 
-        Dim value00 As String
+        Dim value00 As String = "''"
 
         ' Upper-cased so the tag checks below ignore case. These checks run before any database is
         ' opened, so tagged mail never reaches the searches.
@@ -204,7 +204,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
             If boolFullDetails Then MainForm.fgLog.AddItem("Redemption MAPI Cleanup complete")
 
         Catch
-            ' A failed lookup is only logged, and processing goes on with whatever value00 holds.
+            ' A failed lookup is only logged, and processing goes on with whatever value00 holds:
+            ' the quoted empty address it starts with when the lookup itself failed.
             If boolFullDetails Then MainForm.fgLog.AddItem("Error resolving sender - " & Err.Description)
         End Try
 
@@ -277,12 +278,12 @@ Partial Public NotInheritable Class AutoFilterProcessor
         strEventCodeFullLong = ""
         strEventCodeFull = strEmail
 
-        ' The event code is the text between the first "{" and the first "}" in the subject, so
-        ' "Booking {EV12} confirmed" gives EV12. Both braces must be present for the search to
-        ' run.
-        If InStr(1, strEventCodeFull, "{") <> 0 And InStr(1, strEventCodeFull, "}") <> 0 Then
+        ' The event code is the text between the first "{" and the first "}" after it in the
+        ' subject, so "Booking {EV12} confirmed" gives EV12. Both braces must be present, in that
+        ' order, for the search to run.
+        If InStr(1, strEventCodeFull, "{") <> 0 And InStr(InStr(1, strEventCodeFull, "{") + 1, strEventCodeFull, "}") <> 0 Then
 
-            strEventCodeFull = Mid(strEventCodeFull, InStr(1, strEventCodeFull, "{") + 1, InStr(1, strEventCodeFull, "}") - InStr(1, strEventCodeFull, "{") - 1)
+            strEventCodeFull = Mid(strEventCodeFull, InStr(1, strEventCodeFull, "{") + 1, InStr(InStr(1, strEventCodeFull, "{") + 1, strEventCodeFull, "}") - InStr(1, strEventCodeFull, "{") - 1)
             If boolFullDetails Then MainForm.fgLog.AddItem("Will look for Event - " & strEventCodeFull & " - " & oMailItem.Subject)
 
             strEventCodeFullLong = "Select * from EvEvents Where fldManref = @EventRef"
@@ -301,9 +302,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
         ' Same rule with angle brackets: "Invoice <ACC9>" gives ACC9. The code is searched against
         ' both organisations and individuals.
-        If InStr(1, strAccountCodeFull, "<") <> 0 And InStr(1, strAccountCodeFull, ">") <> 0 Then
+        If InStr(1, strAccountCodeFull, "<") <> 0 And InStr(InStr(1, strAccountCodeFull, "<") + 1, strAccountCodeFull, ">") <> 0 Then
 
-            strAccountCodeFull = Mid(strAccountCodeFull, InStr(1, strAccountCodeFull, "<") + 1, InStr(1, strAccountCodeFull, ">") - InStr(1, strAccountCodeFull, "<") - 1)
+            strAccountCodeFull = Mid(strAccountCodeFull, InStr(1, strAccountCodeFull, "<") + 1, InStr(InStr(1, strAccountCodeFull, "<") + 1, strAccountCodeFull, ">") - InStr(1, strAccountCodeFull, "<") - 1)
             If boolFullDetails Then MainForm.fgLog.AddItem("Will look for Account - " & strAccountCodeFull & " - " & oMailItem.Subject)
 
 
@@ -852,7 +853,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
         ' Reached only when no group produced exactly one match. A total of zero means nothing was
         ' found, and a higher total means the mail matched several records.
-        intdetailCountRelationship = intMobileSearchCountOrganisation + intMobileSearchCountIndividual + intEventMatchCounter + intAccountSearchCountOrganisation + intAccountSearchCountIndividual + intEMailSearchCountOrganisation + intEMailSearchCountIndividual + intEMailSearchCountRelationship + intRootSearchCounter
+        intdetailCountRelationship = intMobileSearchCountOrganisation + intMobileSearchCountIndividual + intMobileSearchCountRelationship + intEventMatchCounter + intAccountSearchCountOrganisation + intAccountSearchCountIndividual + intEMailSearchCountOrganisation + intEMailSearchCountIndividual + intEMailSearchCountRelationship + intRootSearchCounter
 
         ' With no file-all entries the item is only marked as unfiled and saved, and the method
         ' ends.

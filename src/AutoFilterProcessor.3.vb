@@ -193,11 +193,11 @@ Partial Public NotInheritable Class AutoFilterProcessor
         strEvRefWC = ""
         strExtractFromS = strSubject
         If InStr(1, strExtractFromS, "{") <> 0 Then
-            If InStr(1, strExtractFromS, "}") <> 0 Then
-                ' Only the text between the first "{" and the first "}" is used, e.g. "Re: booking
-                ' {AB12} confirmed" gives "AB12". If either brace is missing, strEvRefWC stays
-                ' empty and the event query is not run.
-                strExtractFromS = Mid(strExtractFromS, InStr(1, strExtractFromS, "{") + 1, InStr(1, strExtractFromS, "}") - InStr(1, strExtractFromS, "{") - 1)
+            If InStr(InStr(1, strExtractFromS, "{") + 1, strExtractFromS, "}") <> 0 Then
+                ' Only the text between the first "{" and the first "}" after it is used, e.g. "Re:
+                ' booking {AB12} confirmed" gives "AB12". Without a "}" after the "{", strEvRefWC
+                ' stays empty and the event query is not run.
+                strExtractFromS = Mid(strExtractFromS, InStr(1, strExtractFromS, "{") + 1, InStr(InStr(1, strExtractFromS, "{") + 1, strExtractFromS, "}") - InStr(1, strExtractFromS, "{") - 1)
                 strEvRefWC = "Select * from EvEvents Where fldManref = @ManRef"
             End If
         End If
@@ -207,10 +207,10 @@ Partial Public NotInheritable Class AutoFilterProcessor
         strConAcWC = ""
         strExtractFromA = strSubject
         If InStr(1, strExtractFromA, "<") <> 0 Then
-            If InStr(1, strExtractFromA, ">") <> 0 Then
+            If InStr(InStr(1, strExtractFromA, "<") + 1, strExtractFromA, ">") <> 0 Then
                 ' Same extraction for angle brackets, e.g. "Invoice <ACC01>" gives "ACC01".
-                ' Without both brackets no account query is run.
-                strExtractFromA = Mid(strExtractFromA, InStr(1, strExtractFromA, "<") + 1, InStr(1, strExtractFromA, ">") - InStr(1, strExtractFromA, "<") - 1)
+                ' Without a ">" after the "<" no account query is run.
+                strExtractFromA = Mid(strExtractFromA, InStr(1, strExtractFromA, "<") + 1, InStr(InStr(1, strExtractFromA, "<") + 1, strExtractFromA, ">") - InStr(1, strExtractFromA, "<") - 1)
                 If boolFullDetails Then
                     MainForm.fgLog.AddItem("Will look for Account - " & strExtractFromA & " - " & oMailItem.Subject)
                 End If

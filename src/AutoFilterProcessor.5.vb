@@ -352,20 +352,20 @@ Partial Public NotInheritable Class AutoFilterProcessor
             oMailItem.mileage = strMileage
 
             ' The Details row is already committed, so a failed save leaves the database filed but
-            ' the Outlook item untagged. The "saved" line below is logged either way.
+            ' the Outlook item untagged. The "saved" line is logged only when the save worked.
             Try
                 oMailItem.save
                 If boolFullDetails Then
                     MainForm.fgLog.AddItem("Outlook eMail Mileage and Billing info set to - Filed " & strLocalOffice)
+                End If
+                If boolFullDetails Then
+                    MainForm.fgLog.AddItem("Outlook eMail saved ")
                 End If
             Catch ex As Exception
                 If boolFullDetails Then
                     MainForm.fgLog.AddItem("Unable to update Mileage and Billing info 8")
                 End If
             End Try
-            If boolFullDetails Then
-                MainForm.fgLog.AddItem("Outlook eMail saved ")
-            End If
 
             'Move sent messages over if flag is set
             If strINOUT = "OUT" Then

@@ -40,6 +40,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         Yield ResolveSmtpAddress(contact.Email1AddressType, contact.Email1Address)
                         Yield ResolveSmtpAddress(contact.Email2AddressType, contact.Email2Address)
                         Yield ResolveSmtpAddress(contact.Email3AddressType, contact.Email3Address)
+                        Marshal.ReleaseComObject(contact)
                     End If
 
                 Case Outlook.OlAddressEntryUserType.olSmtpAddressEntry

@@ -95,6 +95,7 @@ Partial Public NotInheritable Class AutoFilterProcessor : Implements IDisposable
 
             objMail = Nothing
         Catch ex As Exception
+            _errHandler.Handle(ex)
             MessageBox.Show("1. Open Logical Office." & vbCrLf & "2. Click File - Help - Link Outlook" & vbCrLf & "3. Follow the on screen instructions.", "Link Outlook to Logical Office")
         End Try
     End Function

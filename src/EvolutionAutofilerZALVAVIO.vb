@@ -209,26 +209,26 @@ Public Class EvolutionAutofilerZALVAVIO
             ' Walks from the last item down to 1, so that if processing takes an item out of the
             ' Inbox, the indices still to visit don't shift.
             For i = itmCount To 1 Step -1
+                ' Fetched once: filing can move the item out of the Inbox, after which index i
+                ' names another item or none.
+                Dim item As Object = folder.Items.Item(i)
                 ' Only items of class IPM.Note with empty BillingInformation are passed to the
                 ' processor. All other items are skipped.
-                If folder.Items.Item(i).MessageClass = "IPM.Note" Then
-                    If folder.Items.Item(i).BillingInformation = "" Then
-                        Call _processor.ProcessIncomingMailMessage(folder.Items.Item(i),
+                If item.MessageClass = "IPM.Note" Then
+                    If item.BillingInformation = "" Then
+                        Call _processor.ProcessIncomingMailMessage(item,
                                                                                "Outlook")
                         ' The To/CC step runs only when chkToCC is checked, and only after the
                         ' main incoming processing for that item.
                         If (frmMain2.chkToCC.Checked = True) Then
-                            Call _processor.ProcessIncomingToCC(folder.Items.Item(i))
+                            Call _processor.ProcessIncomingToCC(item)
                         End If
-                        Marshal.ReleaseComObject(folder.Items.Item(i))
                     End If
 
-                    Marshal.ReleaseComObject(folder.Items.Item(i))
-
                 End If
-                Marshal.ReleaseComObject(folder.Items.Item(i))
-                Marshal.ReleaseComObject(session)
+                Marshal.ReleaseComObject(item)
             Next i
+            Marshal.ReleaseComObject(session)
             Marshal.ReleaseComObject(folder)
 
         End If

@@ -192,8 +192,8 @@ Public Class frmMain
     End Function
 
     ''' <summary>
-    ''' This reads the first company row with fldReference = 1. A null path becomes an empty string,
-    ''' which the double-click handler treats as no path.
+    ''' This reads the first company row with fldReference = 1. A null path, or no such row, becomes
+    ''' an empty string, which the double-click handler treats as no path.
     ''' </summary>
     Private Function GetEmailManagerPath(ByVal strThisCnnstr As String) As String
         Dim cnn As SqlConnection
@@ -206,8 +206,7 @@ Public Class frmMain
             strSql = "SELECT fldEmailFilerPath FROM Company WHERE fldReference = 1"
             Using cmd As SqlCommand = New SqlCommand(strSql, cnn)
                 Using rdr As SqlDataReader = cmd.ExecuteReader
-                    rdr.Read()
-                    If IsDBNull(rdr.Item(0)) Then
+                    If Not rdr.Read() OrElse IsDBNull(rdr.Item(0)) Then
                         GetEmailManagerPath = ""
                     Else
                         GetEmailManagerPath = rdr.Item(0)
@@ -349,9 +348,9 @@ Public Class frmMain
         ' The picker values go back into the same columns LoadControlGrid fills. They are saved at
         ' once, so the registry and FileAllList stay in step with the grid.
         If frmAutofilerComboMain.ShowDialog = DialogResult.OK Then
-            fgControl.SetData(fgControl.Row, 1, frmAutofilerComboMain.cboUser.SelectedText)
+            fgControl.SetData(fgControl.Row, 1, frmAutofilerComboMain.cboUser.Text)
             fgControl.SetData(fgControl.Row, 2, frmAutofilerComboMain.cboUser.SelectedValue)
-            fgControl.SetData(fgControl.Row, 3, frmAutofilerComboMain.cboDocControl.SelectedText)
+            fgControl.SetData(fgControl.Row, 3, frmAutofilerComboMain.cboDocControl.Text)
             fgControl.SetData(fgControl.Row, 4, frmAutofilerComboMain.cboDocControl.SelectedValue)
             fgControl.SetData(fgControl.Row, 6, frmAutofilerComboMain.chkFileAll.Checked)
             SaveSettings()

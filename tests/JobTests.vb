@@ -26,8 +26,13 @@ Date: Tue, 01 Dec 2026 10:00:00 +0000"
                    Assert.True(IO.File.Exists(CStr(row(6)).Replace("\", "/")))
                    Assert.Equal("1", CStr(h.Query("Acme", "SELECT fldLastAttNo FROM ATTACHNOS WHERE fldReccType = 'ORG' AND fldReccID = 1").Single()(0)))
                    Assert.Contains("New eMail Received - Order query", h.Log())
+                   ' a "}" or ">" before the code's opening brace or bracket
+                   Dim coded = h.Drop("Inbox", "m2.eml", RuleTests.MailFrom("buyer@client.example", Arrow))
+                   Assert.Equal("Filed ACME01 :", Harness.Header(coded, "X-BillingInformation"))
                End Sub)
     End Sub
+
+    Public Const Arrow As String = "Re: smile :-} {draft} -> <ACME01>"
 
     Private Shared ReadOnly Module1 As Type = GetType(Global.EvolutionAutofilerZALVAVIO.EvolutionAutofilerZALVAVIO)
 
@@ -66,6 +71,7 @@ Date: Tue, 01 Dec 2026 10:00:00 +0000"
         Ui.Run(Sub(h)
                    h.Checkboxes(chkin:=1, chkout:=0, chkaction:=1)
                    SaveSetting("Evolution Autofiler", "control", ControlKey(h, "Acme"), "U1*User One*2*Team B*True")
+                   h.Sql("Beta", "DELETE FROM Company")
                    h.Start()
                    Assert.True(h.Check("chkIn").Checked)
                    Assert.False(h.Check("chkOut").Checked)
@@ -75,6 +81,7 @@ Date: Tue, 01 Dec 2026 10:00:00 +0000"
                    Assert.Equal({"Acme", "User One", "U1", "Team B", "2", ControlKey(h, "Acme"), "True", IO.Path.Combine(h.Root, "filer", "Acme") & "/"},
                                 Enumerable.Range(0, 8).Select(Function(c) CStr(g.GetData(1, c))).ToArray())
                    Assert.Equal({"Beta", "(none)", "", "(none)", "0"}, Enumerable.Range(0, 5).Select(Function(c) CStr(g.GetData(2, c))).ToArray())
+                   Assert.Equal("", g.GetData(2, 7))
                    Assert.Equal("Gamma", g.GetData(3, 0))
                    Assert.Equal("U1", AutofilerValues.FileAllList.Single().userCode)
                    Assert.True(IO.Directory.Exists(IO.Path.Combine(h.Root, "filer", "Acme", "U1", "IN")))
@@ -126,6 +133,10 @@ Date: Tue, 01 Dec 2026 10:00:00 +0000"
                    Assert.Equal({"ORG OUT a@one.example " & entry, "CON OUT b@two.example " & entry},
                                 h.Query("Acme", "SELECT fldReccType || ' ' || fldInOut || ' ' || fldContact || ' ' || fldEntryID FROM Details").Select(Function(r) CStr(r(0))).ToArray())
                    Assert.Single(h.Query("Beta", "SELECT * FROM Details"))
+                   Dim coded = IO.Path.Combine(h.Root, "store", "Sent Items", "Sent Items Filed", "s2.eml")
+                   h.Drop("Sent Items", "s2.eml", RuleTests.MailFrom("me@acme.example", Arrow, recipients:="a@one.example"))
+                   Harness.Pump(Function() IO.File.Exists(coded))
+                   Assert.Equal("Filed ACME01 'a@one.example':", Harness.Header(coded, "X-BillingInformation"))
                End Sub)
     End Sub
 
@@ -200,8 +211,11 @@ Date: Tue, 01 Dec 2026 10:00:00 +0000"
     <Fact>
     Public Sub J12_RunOnStartupRefilesUnprocessedInboxMail()
         Ui.Run(Sub(h)
-                   h.Checkboxes(chkin:=1, chkrunonstartup:=1)
-                   h.Sql("Acme", "INSERT INTO LocalSalesNames (fldLOReference, fldAutofileInhibit, fldRooteMail) VALUES ('ACME01', 'Y', 'buyer@client.example')")
+                   h.Checkboxes(chkin:=1, chkrunonstartup:=1, chkmovefiledsent:=1)
+                   h.Sql("Acme", "INSERT INTO LocalSalesNames (fldLOReference, fldAutofileInhibit, fldRooteMail) VALUES ('ACME01', 'Y', 'buyer@client.example'); " &
+                                 "INSERT INTO Relate (fldFromClass, fldFromID, fldToClass, fldToID, fldConAutofileInhibit, fldConMobile) VALUES ('ORG', 1, 'CON', 1, 'Y', '15551234')")
+                   ' filing this SMS reply to a relationship moves it out of the Inbox before old.eml is reached
+                   IO.File.WriteAllText(IO.Path.Combine(h.Root, "store", "Inbox", "sms.eml"), RuleTests.MailFrom("15551234@txtlocal.co.uk", "SMS") & vbCrLf & vbCrLf & "Body")
                    Dim waiting = IO.Path.Combine(h.Root, "store", "Inbox", "old.eml")
                    Dim done = IO.Path.Combine(h.Root, "store", "Inbox", "done.eml")
                    IO.File.WriteAllText(waiting, Mail & vbCrLf & vbCrLf & "Body")
@@ -209,7 +223,8 @@ Date: Tue, 01 Dec 2026 10:00:00 +0000"
                    h.Start()
                    Assert.Equal("Filed ACME01 :", Harness.Header(waiting, "X-BillingInformation"))
                    Assert.Equal("Filed before", Harness.Header(done, "X-BillingInformation"))
-                   Assert.Single(h.Query("Acme", "SELECT * FROM Details"))
+                   Assert.True(IO.File.Exists(IO.Path.Combine(h.Root, "store", "Sent Items", "Sent Items Filed", "sms.eml")))
+                   Assert.Equal(2, h.Query("Acme", "SELECT * FROM Details").Count)
                End Sub)
     End Sub
 

@@ -112,13 +112,6 @@ Namespace C1List
             End Set
         End Property
 
-        ''' <summary>The chosen item's text.</summary>
-        Public Shadows ReadOnly Property SelectedText As String
-            Get
-                Return If(SelectedIndex < 0, "", CStr(Items(SelectedIndex)))
-            End Get
-        End Property
-
         Private Sub Refill()
             Dim keep = SelectedIndex
             refilling = True
