@@ -357,8 +357,6 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 oMailItem.save
                 If boolFullDetails Then
                     MainForm.fgLog.AddItem("Outlook eMail Mileage and Billing info set to - Filed " & strLocalOffice)
-                End If
-                If boolFullDetails Then
                     MainForm.fgLog.AddItem("Outlook eMail saved ")
                 End If
             Catch ex As Exception
