@@ -96,7 +96,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Dim intEMailSearchCountRelationship As Integer
         Dim intRootSearchCounter As Integer
 
-        Dim value00 As String = "''"
+        Dim strSenderAddress As String = "''"
 
         ' Upper-cased so the tag checks below ignore case. These checks run before any database is
         ' opened, so tagged mail never reaches the searches.
@@ -190,29 +190,29 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Try
             If boolFullDetails Then MainForm.fgLog.AddItem("Loading Redemption to resolve senders address")
 
-            value00 = R_GetSenderAddress(oMailItem)
+            strSenderAddress = R_GetSenderAddress(oMailItem)
 
             ' The address is wrapped in single quotes here, and every later use depends on it: the
             ' mobile cut starts at character 2, the e-mail parameter drops the first and last
             ' character, and the domain cut keeps the closing quote.
-            value00 = "'" & value00 & "'"
+            strSenderAddress = "'" & strSenderAddress & "'"
 
-            If boolFullDetails Then MainForm.fgLog.AddItem("Senders address resolved - " & value00)
+            If boolFullDetails Then MainForm.fgLog.AddItem("Senders address resolved - " & strSenderAddress)
 
             CreateObject("Redemption.MAPIUtils").Cleanup()
 
             If boolFullDetails Then MainForm.fgLog.AddItem("Redemption MAPI Cleanup complete")
 
         Catch
-            ' A failed lookup is only logged, and processing goes on with whatever value00 holds:
-            ' the quoted empty address it starts with when the lookup itself failed.
+            ' A failed lookup is only logged, and processing goes on with whatever strSenderAddress
+            ' holds: the quoted empty address it starts with when the lookup itself failed.
             If boolFullDetails Then MainForm.fgLog.AddItem("Error resolving sender - " & Err.Description)
         End Try
 
-        If value00.Contains("@") Then
-            strMailSenderRootEmail = Mid(value00, InStr(value00, "@"))
+        If strSenderAddress.Contains("@") Then
+            strMailSenderRootEmail = Mid(strSenderAddress, InStr(strSenderAddress, "@"))
         Else
-            strMailSenderRootEmail = value00
+            strMailSenderRootEmail = strSenderAddress
         End If
 
         '*****************************************************************************
@@ -229,11 +229,11 @@ Partial Public NotInheritable Class AutoFilterProcessor
         strMobileSearchIndividual1 = ""
         strRelationshipMobileSearchOrganisation1 = ""
 
-        If InStr(value00, "txtlocal.co.uk") <> 0 Then
+        If InStr(strSenderAddress, "txtlocal.co.uk") <> 0 Then
 
             'the email is an sms response email
 
-            strMobile1 = Mid(value00, 2, InStr(value00, "@") - 2)
+            strMobile1 = Mid(strSenderAddress, 2, InStr(strSenderAddress, "@") - 2)
 
 
             ' A number starting 447 is also searched in its leading-zero form, so 44712345678
@@ -521,7 +521,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         If boolFullDetails Then MainForm.fgLog.AddItem("Querying for eMails")
 
                         Using command As New SqlCommand(strEmailSearchOrganisation, connection)
-                            command.Parameters.AddWithValue("@Email", Mid(value00, 2, Len(value00) - 2))
+                            command.Parameters.AddWithValue("@Email", Mid(strSenderAddress, 2, Len(strSenderAddress) - 2))
                             Using reader = command.ExecuteReader()
                                 While reader.Read
                                     intEMailSearchCountOrganisation = intEMailSearchCountOrganisation + 1
@@ -534,7 +534,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using command As New SqlCommand(strEmailSearchOrganisation1, connection)
-                            command.Parameters.AddWithValue("@Email", Mid(value00, 2, Len(value00) - 2))
+                            command.Parameters.AddWithValue("@Email", Mid(strSenderAddress, 2, Len(strSenderAddress) - 2))
                             Using reader = command.ExecuteReader()
                                 While reader.Read
                                     intEMailSearchCountOrganisation = intEMailSearchCountOrganisation + 1
@@ -547,7 +547,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using command As New SqlCommand(strEmailSearchIndividual, connection)
-                            command.Parameters.AddWithValue("@Email", Mid(value00, 2, Len(value00) - 2))
+                            command.Parameters.AddWithValue("@Email", Mid(strSenderAddress, 2, Len(strSenderAddress) - 2))
                             Using reader = command.ExecuteReader()
                                 While reader.Read
                                     intEMailSearchCountIndividual = intEMailSearchCountIndividual + 1
@@ -560,7 +560,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using command As New SqlCommand(strEmailSearchIndividual1, connection)
-                            command.Parameters.AddWithValue("@Email", Mid(value00, 2, Len(value00) - 2))
+                            command.Parameters.AddWithValue("@Email", Mid(strSenderAddress, 2, Len(strSenderAddress) - 2))
                             Using reader = command.ExecuteReader()
                                 While reader.Read
                                     intEMailSearchCountIndividual = intEMailSearchCountIndividual + 1
@@ -573,7 +573,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using command As New SqlCommand(strRelationshipEmailSearchOrganisation, connection)
-                            command.Parameters.AddWithValue("@Email", Mid(value00, 2, Len(value00) - 2))
+                            command.Parameters.AddWithValue("@Email", Mid(strSenderAddress, 2, Len(strSenderAddress) - 2))
                             Using reader = command.ExecuteReader()
                                 While reader.Read
                                     intEMailSearchCountRelationship = intEMailSearchCountRelationship + 1
@@ -588,7 +588,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         End Using
 
                         Using command As New SqlCommand(strRelationshipEmailSearchOrganisation1, connection)
-                            command.Parameters.AddWithValue("@Email", Mid(value00, 2, Len(value00) - 2))
+                            command.Parameters.AddWithValue("@Email", Mid(strSenderAddress, 2, Len(strSenderAddress) - 2))
                             Using reader = command.ExecuteReader()
                                 While reader.Read
                                     intEMailSearchCountRelationship = intEMailSearchCountRelationship + 1
@@ -644,7 +644,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Organisation Mobile Match found - " & oMailItem.Subject)
 
-                FileTheMail(oMailItem, "ORG", strMobileSearchOrganisationConnStr, strMobileSearchOrganisationRef, 0, 0, "N", "IN", "", "", "", value00, False)
+                FileTheMail(oMailItem, "ORG", strMobileSearchOrganisationConnStr, strMobileSearchOrganisationRef, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
                 Exit Sub
 
             End If
@@ -653,7 +653,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Individual Mobile Match found - " & oMailItem.Subject)
 
-                FileTheMail(oMailItem, "CON", strMobileSearchIndividualConnStr, strMobileSearchIndividualRef, 0, 0, "N", "IN", "", "", "", value00, False)
+                FileTheMail(oMailItem, "CON", strMobileSearchIndividualConnStr, strMobileSearchIndividualRef, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
                 Exit Sub
 
             End If
@@ -671,8 +671,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                         ' Mobile relationship matches pass "OUT" as the direction, while every
                         ' other match in this method passes "IN".
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "OUT", "", "", "", value00, False)
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "OUT", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "OUT", "", "", "", strSenderAddress, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "OUT", "", "", "", strSenderAddress, False)
 
                         Exit Sub
                     End If
@@ -682,7 +682,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "CON" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Relationship Organisation to Individual Mobile Match found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "OUT", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "OUT", "", "", "", strSenderAddress, False)
 
                         Exit Sub
                     End If
@@ -694,8 +694,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "CON" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Double Filing - 1 Relationship Individual to Individual Mobile Match found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "OUT", "", "", "", value00, False)
-                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "OUT", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "OUT", "", "", "", strSenderAddress, False)
+                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "OUT", "", "", "", strSenderAddress, False)
 
                         Exit Sub
                     End If
@@ -705,7 +705,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "ORG" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Relationship Individual to Organisation eMail Mobile found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "OUT", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "OUT", "", "", "", strSenderAddress, False)
                         Exit Sub
                     End If
 
@@ -724,7 +724,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             mintDetailID = 0
             ' The event row supplies the record type and ID to file against, so an event match can
             ' land on either kind of record. The event reference and type are passed with it.
-            FileTheMail(oMailItem, strEventMatchRecctype, strEventMatchConnStr, strEventMatchID, intEventMatchRef, intEventMatchType, "N", "IN", "", "", "", value00, False)
+            FileTheMail(oMailItem, strEventMatchRecctype, strEventMatchConnStr, strEventMatchID, intEventMatchRef, intEventMatchType, "N", "IN", "", "", "", strSenderAddress, False)
 
             ' An action is created only for an event match, and only when the action option is
             ' ticked.
@@ -747,7 +747,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Organisation Account Match found - " & oMailItem.Subject)
 
-                FileTheMail(oMailItem, "ORG", strAccountMatchConnStrOrganisation, strAccountMatchRefOrganisation, 0, 0, "N", "IN", "", "", "", value00, False)
+                FileTheMail(oMailItem, "ORG", strAccountMatchConnStrOrganisation, strAccountMatchRefOrganisation, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
                 Exit Sub
 
             End If
@@ -756,7 +756,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Individual Account Match found - " & oMailItem.Subject)
 
-                FileTheMail(oMailItem, "CON", strAccountMatchConnStrIndividual, strAccountMatchRefIndividual, 0, 0, "N", "IN", "", "", "", value00, False)
+                FileTheMail(oMailItem, "CON", strAccountMatchConnStrIndividual, strAccountMatchRefIndividual, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
 
                 Exit Sub
 
@@ -772,7 +772,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Organisation eMail Match found - " & oMailItem.Subject)
 
-                FileTheMail(oMailItem, "ORG", strEmailSearchOrganisationConnStr, strEmailSearchOrganisationRef, 0, 0, "N", "IN", "", "", "", value00, False)
+                FileTheMail(oMailItem, "ORG", strEmailSearchOrganisationConnStr, strEmailSearchOrganisationRef, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
                 Exit Sub
 
             End If
@@ -781,7 +781,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                 If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Individual eMail Match found - " & oMailItem.Subject)
 
-                FileTheMail(oMailItem, "CON", strEmailSearchIndividualConnStr, strEmailSearchIndividualRef, 0, 0, "N", "IN", "", "", "", value00, False)
+                FileTheMail(oMailItem, "CON", strEmailSearchIndividualConnStr, strEmailSearchIndividualRef, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
                 Exit Sub
 
             End If
@@ -794,8 +794,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "ORG" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Double Filing - 1 Relationship Organisation to Organisation eMail Match found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "IN", "", "", "", value00, False)
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "IN", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
 
                         Exit Sub
                     End If
@@ -803,7 +803,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "CON" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Relationship Organisation to Individual eMail Match found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "IN", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
 
                         Exit Sub
                     End If
@@ -815,8 +815,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "CON" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Double Filing - 1 Relationship Individual to Individual eMail Match found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "IN", "", "", "", value00, False)
-                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "IN", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipFromID, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
+                        FileTheMail(oMailItem, "CON", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
 
                         Exit Sub
                     End If
@@ -824,7 +824,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     If strRelationshipToClass = "ORG" Then
                         If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Relationship Individual to Organisation eMail Match found - " & oMailItem.Subject)
 
-                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "IN", "", "", "", value00, False)
+                        FileTheMail(oMailItem, "ORG", strRelationshipConnStr, strRelationshipToID, 0, 0, "N", "IN", "", "", "", strSenderAddress, False)
                         Exit Sub
                     End If
 
@@ -841,7 +841,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
             If boolFullDetails Then MainForm.fgLog.AddItem("Filing - 1 Organisation root Match found - " & oMailItem.Subject)
 
-            FileTheMail(oMailItem, "ORG", strRootSearchOrganisationConnStr, strRootSearchOrganisationRef, 0, 0, "Y", "IN", "", "", "", value00, True)
+            FileTheMail(oMailItem, "ORG", strRootSearchOrganisationConnStr, strRootSearchOrganisationRef, 0, 0, "Y", "IN", "", "", "", strSenderAddress, True)
             Exit Sub
 
         End If
@@ -935,9 +935,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 Exit Sub
             End If
 
-            If IseMailIgnored(value00, itmFileAll.userCode, itmFileAll.cnnStr) Then
+            If IseMailIgnored(strSenderAddress, itmFileAll.userCode, itmFileAll.cnnStr) Then
 
-                If boolFullDetails Then MainForm.fgLog.AddItem("Email on Filer Ignore list - " & value00)
+                If boolFullDetails Then MainForm.fgLog.AddItem("Email on Filer Ignore list - " & strSenderAddress)
 
                 oMailItem.BillingInformation = "Filer Ignored - Email"
                 oMailItem.Mileage = "IGNOREDEMAIL"
