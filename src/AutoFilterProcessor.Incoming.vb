@@ -16,9 +16,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
     ''' strSource picks the Mileage prefix for Outlook or Exchange.
     ''' </summary>
     Public Sub ProcessIncomingMailMessage(oMailItem As Object, strSource As String)
-        Dim strEmail As String
+        Dim strSubject As String
         Dim strEMailSub As String
-        Dim strAccountNameIndividual As String
+        Dim strAccountSearchIndividual As String
         Dim strMailSenderRootEmail As String
 
         Dim strMobile1 As String
@@ -26,7 +26,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
         Dim strEventCodeFull As String
 
-        Dim strEventCodeFullLong As String
+        Dim strEventSearch As String
         Dim strAccountCodeFull As String
 
         Dim strConnStr As String
@@ -186,7 +186,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
         ' Event and account codes are cut from the subject as written, not from the upper-cased
         ' copy, so their case is kept.
-        strEmail = oMailItem.subject
+        strSubject = oMailItem.subject
         Try
             If boolFullDetails Then MainForm.fgLog.AddItem("Loading Redemption to resolve senders address")
 
@@ -275,8 +275,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
         If boolFullDetails Then MainForm.fgLog.AddItem("Inspecting eMail for Event Code")
 
         ' A blank event query means no event search runs in any database.
-        strEventCodeFullLong = ""
-        strEventCodeFull = strEmail
+        strEventSearch = ""
+        strEventCodeFull = strSubject
 
         ' The event code is the text between the first "{" and the first "}" after it in the
         ' subject, so "Booking {EV12} confirmed" gives EV12. Both braces must be present, in that
@@ -286,7 +286,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             strEventCodeFull = Mid(strEventCodeFull, InStr(1, strEventCodeFull, "{") + 1, InStr(InStr(1, strEventCodeFull, "{") + 1, strEventCodeFull, "}") - InStr(1, strEventCodeFull, "{") - 1)
             If boolFullDetails Then MainForm.fgLog.AddItem("Will look for Event - " & strEventCodeFull & " - " & oMailItem.Subject)
 
-            strEventCodeFullLong = "Select * from EvEvents Where fldManref = @EventRef"
+            strEventSearch = "Select * from EvEvents Where fldManref = @EventRef"
 
         End If
 
@@ -296,8 +296,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
         If boolFullDetails Then MainForm.fgLog.AddItem("Inspecting eMail for Account Code")
 
         strAccountSearch = ""
-        strAccountNameIndividual = ""
-        strAccountCodeFull = strEmail
+        strAccountSearchIndividual = ""
+        strAccountCodeFull = strSubject
 
 
         ' Same rule with angle brackets: "Invoice <ACC9>" gives ACC9. The code is searched against
@@ -309,7 +309,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
 
             strAccountSearch = "Select * from LocalSalesNames where fldLOreference = @AccountRef"
-            strAccountNameIndividual = "Select * from Contacts where fldLOreference = @AccountRef"
+            strAccountSearchIndividual = "Select * from Contacts where fldLOreference = @AccountRef"
 
         End If
 
@@ -456,11 +456,11 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
                     End If
 
-                    If strEventCodeFullLong <> "" Then
+                    If strEventSearch <> "" Then
 
                         If boolFullDetails Then MainForm.fgLog.AddItem("Querying for Event Ref")
 
-                        Using command As New SqlCommand(strEventCodeFullLong, connection)
+                        Using command As New SqlCommand(strEventSearch, connection)
                             command.Parameters.AddWithValue("@EventRef", strEventCodeFull)
                             Using reader = command.ExecuteReader()
                                 While reader.Read
@@ -498,9 +498,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     End If
 
 
-                    If strAccountNameIndividual <> "" Then
+                    If strAccountSearchIndividual <> "" Then
 
-                        Using command As New SqlCommand(strAccountNameIndividual, connection)
+                        Using command As New SqlCommand(strAccountSearchIndividual, connection)
                             command.Parameters.AddWithValue("@AccountRef", strAccountCodeFull)
                             Using reader = command.ExecuteReader()
                                 While reader.Read
@@ -849,18 +849,18 @@ Partial Public NotInheritable Class AutoFilterProcessor
         'No Mobile, Event Ref, Account Ref or eMail Match
 
 
-        Dim intdetailCountRelationship As Integer
+        Dim intMatchCount As Integer
 
         ' Reached only when no group produced exactly one match. A total of zero means nothing was
         ' found, and a higher total means the mail matched several records.
-        intdetailCountRelationship = intMobileSearchCountOrganisation + intMobileSearchCountIndividual + intMobileSearchCountRelationship + intEventMatchCounter + intAccountSearchCountOrganisation + intAccountSearchCountIndividual + intEMailSearchCountOrganisation + intEMailSearchCountIndividual + intEMailSearchCountRelationship + intRootSearchCounter
+        intMatchCount = intMobileSearchCountOrganisation + intMobileSearchCountIndividual + intMobileSearchCountRelationship + intEventMatchCounter + intAccountSearchCountOrganisation + intAccountSearchCountIndividual + intEMailSearchCountOrganisation + intEMailSearchCountIndividual + intEMailSearchCountRelationship + intRootSearchCounter
 
         ' With no file-all entries the item is only marked as unfiled and saved, and the method
         ' ends.
         If FileAllList.Count = 0 Then
 
 
-            If intdetailCountRelationship = 0 Then
+            If intMatchCount = 0 Then
                 If boolFullDetails Then
                     If MainForm.chkRefOnly.Checked = False Then
                         MainForm.fgLog.AddItem("Not Filing - No Matches found - " & oMailItem.Subject)
@@ -884,13 +884,13 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
             Else
 
-                If boolFullDetails Then MainForm.fgLog.AddItem(intdetailCountRelationship & " matches found - Not filed")
+                If boolFullDetails Then MainForm.fgLog.AddItem(intMatchCount & " matches found - Not filed")
 
-                oMailItem.BillingInformation = intdetailCountRelationship & " matches - Not filed"
+                oMailItem.BillingInformation = intMatchCount & " matches - Not filed"
 
                 ' For example, three matches on mail from Exchange give Mileage IX*NONE*3.
-                If strSource = "Outlook" Then oMailItem.mileage = "IO*NONE*" & intdetailCountRelationship
-                If strSource = "Exchange" Then oMailItem.mileage = "IX*NONE*" & intdetailCountRelationship
+                If strSource = "Outlook" Then oMailItem.mileage = "IO*NONE*" & intMatchCount
+                If strSource = "Exchange" Then oMailItem.mileage = "IX*NONE*" & intMatchCount
 
             End If
 
@@ -957,7 +957,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
             ' The path must end with a separator: a path of C:\Filer\ with user code U1 gives
             ' C:\Filer\U1\IN\.
-            FileInEmailFiler(oMailItem, intdetailCountRelationship, itmFileAll.path & itmFileAll.userCode & "\IN\", "", "")
+            FileInEmailFiler(oMailItem, intMatchCount, itmFileAll.path & itmFileAll.userCode & "\IN\", "", "")
 
 
         Next
