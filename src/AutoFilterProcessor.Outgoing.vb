@@ -20,9 +20,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Dim strAcRefInd As String
         Dim strEMRefOrg As String
         Dim strEMRefInd As String
-        Dim strLOFCID As String
-        Dim strLOTCID As String
-        Dim strRTRefOrg As String
+        Dim strLSDBOrg As String
+        Dim strLSDBInd As String
+        Dim strRelDB As String
         Dim strDBName As String
         Dim strEvDB As String
         Dim strAcDBOrg As String
@@ -44,7 +44,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Dim iAcCountInd As Integer
         Dim iEMCountOrg As Integer
         Dim iEMCountInd As Integer
-        Dim iEMCountEither As Integer
+        Dim iEMCountRel As Integer
         Dim iRtCount As Integer
 
         Dim strSubject As String
@@ -77,7 +77,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Dim strSQL As String
         Dim strCurrentDB As String
 
-        Dim intRecips As Integer
+        Dim intMatchCount As Integer
 
         ' The tag checks are case-insensitive and match anywhere in the subject. They run before
         ' any database is opened, so tagged mail costs no queries and leaves billing and mileage
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                     ' matching count ends at 1.
                                     iLSOrgCount += 1
                                     strLSOrgRef = drLS.Item("fldReference")
-                                    strLOFCID = strCurrentDB
+                                    strLSDBOrg = strCurrentDB
                                     If boolFullDetails Then
                                         MainForm.fgLog.AddItem("Mobile found on main Organisation record reference " + strLSOrgRef + " in database " + strDBName)
                                     End If
@@ -282,7 +282,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                 Do While drLS.Read
                                     iLSOrgCount += 1
                                     strLSOrgRef = drLS.Item("fldReccid")
-                                    strLOFCID = strCurrentDB
+                                    strLSDBOrg = strCurrentDB
                                     If boolFullDetails Then
                                         MainForm.fgLog.AddItem("Mobile found on Organisation additional address record reference " + strLSOrgRef + " in database " + strDBName)
                                     End If
@@ -300,7 +300,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                 Do While drC.Read
                                     iLSIndCount += 1
                                     strLSIndRef = drC.Item("fldReference")
-                                    strLOTCID = strCurrentDB
+                                    strLSDBInd = strCurrentDB
                                     If boolFullDetails Then
                                         MainForm.fgLog.AddItem("Mobile found on main Individual record reference " + strLSIndRef + " in database " + strDBName)
                                     End If
@@ -315,7 +315,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                 Do While drLS.Read
                                     iLSIndCount += 1
                                     strLSIndRef = drLS.Item("fldReccid")
-                                    strLOTCID = strCurrentDB
+                                    strLSDBInd = strCurrentDB
                                     If boolFullDetails Then
                                         MainForm.fgLog.AddItem("Mobile found on Individual additional address record reference " + strLSIndRef + " in database " + strDBName)
                                     End If
@@ -336,13 +336,13 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                     strLOfID = drC.Item("fldFromID")
                                     strLOtClass = drC.Item("fldToClass")
                                     strLOtID = drC.Item("fldToID")
-                                    ' strRTRefOrg holds the connection string of the database
+                                    ' strRelDB holds the connection string of the database
                                     ' where the relationship row was found, and it is passed to
                                     ' FileTheMail as the database. The mobile and email
                                     ' relationship lookups share it and the strLO class and ID
                                     ' variables. After the loop they hold the values of whichever
                                     ' relationship row was read last.
-                                    strRTRefOrg = strCurrentDB
+                                    strRelDB = strCurrentDB
                                     If boolFullDetails Then
                                         MainForm.fgLog.AddItem("Mobile found on main relationship record between reference " + strLOfClass + "/" + strLOfID + " & " + strLOtClass + "/" + strLOtID + " in database " + strDBName)
                                     End If
@@ -366,7 +366,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                     strLOfID = drCRLS.Item("fldFromID")
                                     strLOtClass = drCRLS.Item("fldToClass")
                                     strLOtID = drCRLS.Item("fldToID")
-                                    strRTRefOrg = strCurrentDB
+                                    strRelDB = strCurrentDB
                                     If boolFullDetails Then
                                         MainForm.fgLog.AddItem("Mobile found on relationship additonal address record between reference " + strLOfClass + "/" + strLOfID + " & " + strLOtClass + "/" + strLOtID + " in database " + strDBName)
                                     End If
@@ -498,8 +498,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             cmdC.Parameters.AddWithValue("@eMail", strEMail)
                             Using drC As SqlClient.SqlDataReader = cmdC.ExecuteReader
                                 Do While drC.Read
-                                    iEMCountEither += 1
-                                    strRTRefOrg = strCurrentDB
+                                    iEMCountRel += 1
+                                    strRelDB = strCurrentDB
                                     strLOfClass = drC.Item("fldFromClass")
                                     strLOfID = drC.Item("fldFromID")
                                     strLOtClass = drC.Item("fldToClass")
@@ -517,8 +517,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             cmdCRLS.Parameters.AddWithValue("@eMail", strEMail)
                             Using drCRLS As SqlClient.SqlDataReader = cmdCRLS.ExecuteReader
                                 Do While drCRLS.Read
-                                    iEMCountEither += 1
-                                    strRTRefOrg = strCurrentDB
+                                    iEMCountRel += 1
+                                    strRelDB = strCurrentDB
                                     strLOfClass = drCRLS.Item("fldFromClass")
                                     strLOfID = drCRLS.Item("fldFromID")
                                     strLOtClass = drCRLS.Item("fldToClass")
@@ -567,7 +567,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     MainForm.fgLog.AddItem("Filing - 1 Organisation Mobile Match found - " & oMailItem.Subject)
                 End If
                 FileTheMail _
-                        (oMailItem, "ORG", strLOFCID, strLSOrgRef, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                        (oMailItem, "ORG", strLSDBOrg, strLSOrgRef, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                 Exit Sub
             ElseIf iLSIndCount = 1 Then
                 'we have definitely found a mobile match so file against it
@@ -575,7 +575,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     MainForm.fgLog.AddItem("Filing - 1 Individual Mobile Match found - " & oMailItem.Subject)
                 End If
                 FileTheMail _
-                        (oMailItem, "CON", strLOTCID, strLSIndRef, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                        (oMailItem, "CON", strLSDBInd, strLSIndRef, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                 Exit Sub
             ElseIf iLSRelCount = 1 Then
                 'we have found the mobile match on a relationship so file against it
@@ -590,9 +590,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             MainForm.fgLog.AddItem("Double Filing - 1 Relationship Organisation to Organisation Mobile Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     ElseIf strLOtClass = "CON" Then
                         'we have definitely found a mobile match so file against it
@@ -600,7 +600,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             MainForm.fgLog.AddItem("Filing - 1 Relationship Organisation to Individual Mobile Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     End If
                 ElseIf strLOfClass = "CON" Then
@@ -609,16 +609,16 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             MainForm.fgLog.AddItem("Double Filing - 1 Relationship Individual to Individual Mobile Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "CON", strRTRefOrg, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "CON", strRelDB, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         FileTheMail _
-                                (oMailItem, "CON", strRTRefOrg, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "CON", strRelDB, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     ElseIf strLOtClass = "ORG" Then
                         If boolFullDetails Then
                             MainForm.fgLog.AddItem("Filing - 1 Relationship Individual to Organisation eMail Mobile found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     End If
                 End If
@@ -659,9 +659,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
             End If
         End If
 
-        ' iEMCountEither counts relationship rows found by email, on either the main relationship
+        ' iEMCountRel counts relationship rows found by email, on either the main relationship
         ' row or an additional address.
-        If iEMCountOrg + iEMCountInd + iEMCountEither = 1 Then
+        If iEMCountOrg + iEMCountInd + iEMCountRel = 1 Then
             'we have definitely found one eMail match on an organisation or individual so file against it
             If iEMCountOrg = 1 Then
                 If boolFullDetails Then
@@ -677,7 +677,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 FileTheMail _
                         (oMailItem, "CON", strEMDBInd, strEMRefInd, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                 Exit Sub
-            ElseIf iEMCountEither = 1 Then
+            ElseIf iEMCountRel = 1 Then
                 'we have definitely found one eMail match on a relationship so file against it
                 If strLOfClass = "ORG" Then
                     If strLOtClass = "ORG" Then
@@ -685,9 +685,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             MainForm.fgLog.AddItem("Double Filing - 1 Relationship Organisation to Organisation eMail Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     ElseIf strLOtClass = "CON" Then
                         'we have definitely found a eMail match so file against it
@@ -695,7 +695,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             MainForm.fgLog.AddItem("Filing - 1 Relationship Organisation to Individual eMail Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     End If
                 ElseIf strLOfClass = "CON" Then
@@ -704,16 +704,16 @@ Partial Public NotInheritable Class AutoFilterProcessor
                             MainForm.fgLog.AddItem("Double Filing - 1 Relationship Individual to Individual eMail Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "CON", strRTRefOrg, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "CON", strRelDB, strLOfID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         FileTheMail _
-                                (oMailItem, "CON", strRTRefOrg, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "CON", strRelDB, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     ElseIf strLOtClass = "ORG" Then
                         If boolFullDetails Then
                             MainForm.fgLog.AddItem("Filing - 1 Relationship Individual to Organisation eMail Match found - " & oMailItem.Subject)
                         End If
                         FileTheMail _
-                                (oMailItem, "ORG", strRTRefOrg, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
+                                (oMailItem, "ORG", strRelDB, strLOtID, 0, 0, "N", "OUT", strBillingInformation, strMileage, strTo, "", False)
                         Exit Sub
                     End If
                 End If
@@ -733,12 +733,12 @@ Partial Public NotInheritable Class AutoFilterProcessor
         End If
 
         'Not the flags we see - for outgoing, just log as not filed
-        intRecips = iLSOrgCount + iLSIndCount + iLSRelCount + iEventCount + iAcCountOrg + iAcCountInd + iEMCountOrg + iEMCountInd + iEMCountEither + iRtCount
+        intMatchCount = iLSOrgCount + iLSIndCount + iLSRelCount + iEventCount + iAcCountOrg + iAcCountInd + iEMCountOrg + iEMCountInd + iEMCountRel + iRtCount
         ' Reached when no tier had exactly one match, or when a single relationship match had a
-        ' class pair not handled above. intRecips adds every tier's count. For example, two
+        ' class pair not handled above. intMatchCount adds every tier's count. For example, two
         ' organisation email matches and nothing else give 2, which appends "2 matches <address> -
         ' Not filed: " and, for an Outlook source, "OO*NONE*2: ".
-        If intRecips = 0 Then
+        If intMatchCount = 0 Then
             If boolFullDetails Then
                 If MainForm.chkRefOnly.Checked = False Then
                     MainForm.fgLog.AddItem("Not Filing - No Matches found - " & oMailItem.Subject)
@@ -763,15 +763,15 @@ Partial Public NotInheritable Class AutoFilterProcessor
             End If
         Else
             If MainForm.chkRefOnly.Checked = False Then
-                strBillingInformation = strBillingInformation + CStr(intRecips) + " matches " + strTo + " - Not filed: "
+                strBillingInformation = strBillingInformation + CStr(intMatchCount) + " matches " + strTo + " - Not filed: "
             Else
-                strBillingInformation = strBillingInformation + CStr(intRecips) + " matching refs found - Not filed: "
+                strBillingInformation = strBillingInformation + CStr(intMatchCount) + " matching refs found - Not filed: "
             End If
             If strSource = "Outlook" Then
-                strMileage = strMileage + "OO*NONE*" + CStr(intRecips) + ": "
+                strMileage = strMileage + "OO*NONE*" + CStr(intMatchCount) + ": "
             End If
             If strSource = "Exchange" Then
-                strMileage = strMileage + "OX*NONE*" + CStr(intRecips) + ": "
+                strMileage = strMileage + "OX*NONE*" + CStr(intMatchCount) + ": "
             End If
         End If
         ' The accumulated strings replace the item's billing and mileage values through late-bound
