@@ -36,19 +36,19 @@ Partial Public NotInheritable Class AutoFilterProcessor
             Using cnConnectionStringsS As SqlConnection = New SqlConnection(lplCnnStr)
                 cnConnectionStringsS.Open()
 
-                Using TESTcmd As SqlCommand = New SqlCommand(sqlConnectS, cnConnectionStringsS)
+                Using cmdConnectionStringsS As SqlCommand = New SqlCommand(sqlConnectS, cnConnectionStringsS)
 
                     'For RecordReader 
 
-                    Using TESTrdr As SqlDataReader = TESTcmd.ExecuteReader()
-                        Do While TESTrdr.Read
+                    Using rdrConnectionStringsS As SqlDataReader = cmdConnectionStringsS.ExecuteReader()
+                        Do While rdrConnectionStringsS.Read
                             If boolFullDetails Then
-                                MainForm.fgLog.AddItem("Loading Connection Strings - " & cnnSTRServer & TESTrdr.Item("fldPath") & ";MultipleActiveResultSets=true" & " - " & oMailItem.Subject)
+                                MainForm.fgLog.AddItem("Loading Connection Strings - " & cnnSTRServer & rdrConnectionStringsS.Item("fldPath") & ";MultipleActiveResultSets=true" & " - " & oMailItem.Subject)
                             End If
 
                             ' The connection string is the server prefix followed by the company's
                             ' fldPath. MultipleActiveResultSets is added to every string.
-                            aryConnectionStringsS(UBound(aryConnectionStringsS)) = cnnSTRServer & TESTrdr.Item("fldPath") & ";MultipleActiveResultSets=true"
+                            aryConnectionStringsS(UBound(aryConnectionStringsS)) = cnnSTRServer & rdrConnectionStringsS.Item("fldPath") & ";MultipleActiveResultSets=true"
                             ReDim Preserve aryConnectionStringsS(UBound(aryConnectionStringsS) + 1)
                         Loop
                     End Using
@@ -62,17 +62,17 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 Using cnConnectionStringsS As SqlConnection = New SqlConnection(lplCnnStrOther)
                     cnConnectionStringsS.Open()
 
-                    Using TESTcmd As SqlCommand = New SqlCommand(sqlConnectS, cnConnectionStringsS)
+                    Using cmdConnectionStringsS As SqlCommand = New SqlCommand(sqlConnectS, cnConnectionStringsS)
 
                         'For RecordReader 
 
-                        Using TESTrdr As SqlDataReader = TESTcmd.ExecuteReader()
-                            Do While TESTrdr.Read
+                        Using rdrConnectionStringsS As SqlDataReader = cmdConnectionStringsS.ExecuteReader()
+                            Do While rdrConnectionStringsS.Read
                                 If boolFullDetails Then
-                                    MainForm.fgLog.AddItem("Loading Connection Strings - " & cnnSTROtherServer & TESTrdr.Item("fldPath") & ";MultipleActiveResultSets=true" & " - " & oMailItem.Subject)
+                                    MainForm.fgLog.AddItem("Loading Connection Strings - " & cnnSTROtherServer & rdrConnectionStringsS.Item("fldPath") & ";MultipleActiveResultSets=true" & " - " & oMailItem.Subject)
                                 End If
 
-                                aryConnectionStringsS(UBound(aryConnectionStringsS)) = cnnSTROtherServer & TESTrdr.Item("fldPath") & ";MultipleActiveResultSets=true"
+                                aryConnectionStringsS(UBound(aryConnectionStringsS)) = cnnSTROtherServer & rdrConnectionStringsS.Item("fldPath") & ";MultipleActiveResultSets=true"
                                 ReDim Preserve aryConnectionStringsS(UBound(aryConnectionStringsS) + 1)
                             Loop
                         End Using
@@ -94,14 +94,11 @@ Partial Public NotInheritable Class AutoFilterProcessor
             Dim strAfRootDbName As String
             Dim strAfC As String
             Dim strAfCorFromC As String
-            Dim strAfR As String
-            Dim strAfFromR As String
-            Dim strAfCorR As String
-            Dim strAfCorFromR As String
+            Dim strAfRelFromClass As String
+            Dim strAfRelToID As String
+            Dim strAfRelToClass As String
+            Dim strAfRelFromID As String
             Dim strRoot As String
-
-            Dim strTest As String
-            strTest = oMailItem.subject
 
             Dim strAFsqlSE As String
             Dim strCSAFsqlSE As String
@@ -217,15 +214,12 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                 Do While readerRAf.Read
                                     intAfRel = intAfRel + 1
                                     strAfRelDbName = strAfDbName
-                                    ' The names cross over here. strAfCorFromR holds fldFromID and
-                                    ' strAfFromR holds fldToID. The filing calls below depend on
-                                    ' this pairing.
-                                    strAfR = readerRAf.Item("fldFromClass")
-                                    strAfCorFromR = readerRAf.Item("fldFromID")
-                                    strAfCorR = readerRAf.Item("fldToClass")
-                                    strAfFromR = readerRAf.Item("fldToID")
+                                    strAfRelFromClass = readerRAf.Item("fldFromClass")
+                                    strAfRelFromID = readerRAf.Item("fldFromID")
+                                    strAfRelToClass = readerRAf.Item("fldToClass")
+                                    strAfRelToID = readerRAf.Item("fldToID")
                                     If boolFullDetails Then
-                                        MainForm.fgLog.AddItem("Email found on main relationship record between reference " & strAfR & "/" & strAfCorFromR & " & " & strAfCorR & "/" & strAfFromR & " in database " & strAfFnDbName)
+                                        MainForm.fgLog.AddItem("Email found on main relationship record between reference " & strAfRelFromClass & "/" & strAfRelFromID & " & " & strAfRelToClass & "/" & strAfRelToID & " in database " & strAfFnDbName)
                                     End If
                                 Loop
                             End Using
@@ -240,12 +234,12 @@ Partial Public NotInheritable Class AutoFilterProcessor
                                     strAfRelDbName = strAfDbName
                                     ' The join returns Relate columns, so these are read the same
                                     ' way as in the main relationship query.
-                                    strAfR = readerRRAf.Item("fldFromClass")
-                                    strAfCorFromR = readerRRAf.Item("fldFromID")
-                                    strAfCorR = readerRRAf.Item("fldToClass")
-                                    strAfFromR = readerRRAf.Item("fldToID")
+                                    strAfRelFromClass = readerRRAf.Item("fldFromClass")
+                                    strAfRelFromID = readerRRAf.Item("fldFromID")
+                                    strAfRelToClass = readerRRAf.Item("fldToClass")
+                                    strAfRelToID = readerRRAf.Item("fldToID")
                                     If boolFullDetails Then
-                                        MainForm.fgLog.AddItem("Email found on relationship additonal address record between reference " & strAfR & "/" & strAfCorFromR & " & " & strAfCorR & "/" & strAfFromR & " in database " & strAfFnDbName)
+                                        MainForm.fgLog.AddItem("Email found on relationship additonal address record between reference " & strAfRelFromClass & "/" & strAfRelFromID & " & " & strAfRelToClass & "/" & strAfRelToID & " in database " & strAfFnDbName)
                                     End If
                                 Loop
                             End Using
@@ -304,34 +298,34 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     ' Same-class relationships file to both ends. Mixed relationships file only to
                     ' the organisation end. Any other class pairing files nothing here and falls
                     ' through to the root check.
-                    If strAfR = "ORG" Then
-                        If strAfCorR = "ORG" Then
+                    If strAfRelFromClass = "ORG" Then
+                        If strAfRelToClass = "ORG" Then
                             If boolFullDetails Then
                                 MainForm.fgLog.AddItem("Double Filing - 1 Relationship Organisation to Organisation To/CC eMail Match found - " & oMailItem.Subject)
                             End If
-                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfCorFromR, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
-                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfFromR, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
+                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfRelFromID, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
+                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfRelToID, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
                             Exit Sub
-                        ElseIf strAfCorR = "CON" Then
+                        ElseIf strAfRelToClass = "CON" Then
                             If boolFullDetails Then
                                 MainForm.fgLog.AddItem("Filing - 1 Relationship Organisation to Individual To/CC eMail Match found - " & oMailItem.Subject)
                             End If
-                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfCorFromR, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
+                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfRelFromID, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
                             Exit Sub
                         End If
-                    ElseIf strAfR = "CON" Then
-                        If strAfCorR = "CON" Then
+                    ElseIf strAfRelFromClass = "CON" Then
+                        If strAfRelToClass = "CON" Then
                             If boolFullDetails Then
                                 MainForm.fgLog.AddItem("Double Filing - 1 Relationship Individual to Individual To/CC eMail Match found - " & oMailItem.Subject)
                             End If
-                            Call FileTheMail(oMailItem, "CON", strAfRelDbName, strAfCorFromR, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
-                            Call FileTheMail(oMailItem, "CON", strAfRelDbName, strAfFromR, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
+                            Call FileTheMail(oMailItem, "CON", strAfRelDbName, strAfRelFromID, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
+                            Call FileTheMail(oMailItem, "CON", strAfRelDbName, strAfRelToID, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
                             Exit Sub
-                        ElseIf strAfCorR = "ORG" Then
+                        ElseIf strAfRelToClass = "ORG" Then
                             If boolFullDetails Then
                                 MainForm.fgLog.AddItem("Filing - 1 Relationship Individual to Organisation To/CC eMail Match found - " & oMailItem.Subject)
                             End If
-                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfFromR, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
+                            Call FileTheMail(oMailItem, "ORG", strAfRelDbName, strAfRelToID, 0, 0, "N", "IN", strBillingInformation, strMileage, strTo, "", False)
                             Exit Sub
                         End If
                     End If
@@ -349,13 +343,13 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 Exit Sub
             End If
 
-            Dim intAFR As Integer
+            Dim intMatchCount As Integer
 
             ' The root count is included, so it is 0 or 2 or more here, never 1. For example, two
             ' direct matches plus no root matches gives 2.
-            intAFR = intAfC + intAfCor + intAfRel + intAfRoot
+            intMatchCount = intAfC + intAfCor + intAfRel + intAfRoot
 
-            If intAFR = 0 Then
+            If intMatchCount = 0 Then
                 If boolFullDetails Then
                     MainForm.fgLog.AddItem("Not Filing - No Matches found - " & oMailItem.Subject)
                 End If
@@ -368,9 +362,9 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 If strSource = "Outlook" Then strMileage = strMileage & "OO*NONE: "
                 If strSource = "Exchange" Then strMileage = strMileage & "OX*NONE: "
             Else
-                strBillingInformation = strBillingInformation & intAFR & " matches " & strTo & " - Not filed: "
-                If strSource = "Outlook" Then strMileage = strMileage & "OO*NONE*" & intAFR & ": "
-                If strSource = "Exchange" Then strMileage = strMileage & "OX*NONE*" & intAFR & ": "
+                strBillingInformation = strBillingInformation & intMatchCount & " matches " & strTo & " - Not filed: "
+                If strSource = "Outlook" Then strMileage = strMileage & "OO*NONE*" & intMatchCount & ": "
+                If strSource = "Exchange" Then strMileage = strMileage & "OX*NONE*" & intMatchCount & ": "
             End If
 
             With oMailItem
