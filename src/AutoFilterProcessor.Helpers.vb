@@ -111,7 +111,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             End Using
         Finally
             If lSQLCnn IsNot Nothing Then
-                CType(lSQLCnn, IDisposable).Dispose()
+                lSQLCnn.Dispose()
             End If
         End Try
 
@@ -143,7 +143,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
             End Using
         Finally
             If lSQLCnn IsNot Nothing Then
-                CType(lSQLCnn, IDisposable).Dispose()
+                lSQLCnn.Dispose()
             End If
         End Try
 
@@ -219,7 +219,6 @@ Partial Public NotInheritable Class AutoFilterProcessor
     ''' </summary>
     Private Sub CreateAction(ByVal oMailItem As Object, ByVal strUser As String, ByVal strReccType As String, ByVal strDBCnnstr As String, ByVal strReccid As String, ByVal intEventRef As Integer, ByVal intEventType As Integer)
         Dim lSQLCnn As SqlConnection
-        Dim lActionID As Integer
         lSQLCnn = New SqlConnection(strDBCnnstr)
         Try
             lSQLCnn.Open()
@@ -275,13 +274,13 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     .Parameters.Add("@fldRelRef", SqlDbType.Int)
                     .Parameters("@fldRelRef").Value = 0
 
-                    lActionID = .ExecuteScalar
+                    .ExecuteScalar()
 
                 End With
             End Using
         Finally
             If lSQLCnn IsNot Nothing Then
-                CType(lSQLCnn, IDisposable).Dispose()
+                lSQLCnn.Dispose()
             End If
         End Try
 

@@ -88,8 +88,8 @@ Partial Public NotInheritable Class AutoFilterProcessor
                         Else
                             HistoryRecord.Read()
                             strLOReference = HistoryRecord.Item("fldFilePath")
-                            Dim CompType As String = CType(HistoryRecord.Item("fldReccType"), String)
-                            intContactID = CType(HistoryRecord.Item("fldReccid"), Integer)
+                            Dim CompType As String = HistoryRecord.Item("fldReccType")
+                            intContactID = HistoryRecord.Item("fldReccid")
                             ' The contact type decides the table: "ORG" rows come from
                             ' LocalSalesNames and all others from Contacts. The query is run only
                             ' after the first reader is closed.

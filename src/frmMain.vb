@@ -216,7 +216,7 @@ Public Class frmMain
         Finally
             If cnn IsNot Nothing Then
                 ' Disposing in Finally closes the connection even when Open or the query throws.
-                DirectCast(cnn, IDisposable).Dispose()
+                cnn.Dispose()
             End If
         End Try
     End Function
