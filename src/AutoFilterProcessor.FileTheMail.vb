@@ -57,12 +57,12 @@ Partial Public NotInheritable Class AutoFilterProcessor
 
         ' Send time and sender address are the match keys for AlreadyFiled, and are also stored as
         ' fldReccDate and fldReccSNID, so rows written below can be found by this check.
-        Dim strSentOn As DateTime = oMailItem.SentOn
+        Dim dteSentOn As DateTime = oMailItem.SentOn
         Dim strSenderSNid As String = oMailItem.SenderEmailAddress
 
         ' On a match no .msg file and no Details row are written; only the Outlook item's billing
         ' and mileage tags are extended.
-        If AlreadyFiled(strSentOn, strSenderSNid, strReccType, strDBCnnstr, strReccid) Then
+        If AlreadyFiled(dteSentOn, strSenderSNid, strReccType, strDBCnnstr, strReccid) Then
             'Already Filed then just add to the mileage and the billing information.
             Using cnFiled As SqlConnection = New SqlConnection(strDBCnnstr)
                 cnFiled.Open()
@@ -290,10 +290,10 @@ Partial Public NotInheritable Class AutoFilterProcessor
                 newappcommand.Parameters.Add("@fldReccDate", SqlDbType.DateTime)
                 ' A VB time-only literal is midnight on 1 Jan 0001, the empty Date value. SQL
                 ' DateTime cannot hold that year, so an unset SentOn is stored as NULL.
-                If strSentOn = #12:00:00 AM# Then
+                If dteSentOn = #12:00:00 AM# Then
                     newappcommand.Parameters("@fldReccDate").Value = DBNull.Value
                 Else
-                    newappcommand.Parameters("@fldReccDate").Value = strSentOn
+                    newappcommand.Parameters("@fldReccDate").Value = dteSentOn
                 End If
 
                 newappcommand.Parameters.Add("@fldReccSNID", SqlDbType.NVarChar)
