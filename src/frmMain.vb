@@ -111,7 +111,7 @@ Public Class frmMain
                         ' The write lands on the current last slot and the array then grows by
                         ' one, so slot 0 is never used and the last slot is always empty. For
                         ' example, three companies fill slots 1 to 3 and leave UBound at 4. The
-                        ' loop at 554 relies on this.
+                        ' loop over the paths below relies on this.
                         strPaths(UBound(strPaths)) = "Data Source=" & mstrHost & mstrMode & rdrMain.Item("fldPath") & ";MultipleActiveResultSets=true"
                         ReDim Preserve strPaths(UBound(strPaths) + 1)
                     Loop
@@ -227,15 +227,15 @@ Public Class frmMain
     ''' </summary>
     Private Function GetFileAllList() As List(Of FileAllEntry)
         Dim fileAllRow As FileAllEntry
-        Dim mlplCnnStr As String
+        Dim strDatabaseName As String
         GetFileAllList = New List(Of FileAllEntry)
 
         For count = 1 To fgControl.Rows.Count - 1
-            ' This holds the database name, used only in the progress log line.
-            mlplCnnStr = GetDatabaseName(fgControl.GetData(count, 5))
+            ' The database name is used only in the progress log line.
+            strDatabaseName = GetDatabaseName(fgControl.GetData(count, 5))
 
             If fgControl.GetData(count, 6) = True AndAlso fgControl.GetData(count, 1) <> "(none)" Then
-                If chkFull.Checked Then fgLog.AddItem("File All Mode for " & mlplCnnStr)
+                If chkFull.Checked Then fgLog.AddItem("File All Mode for " & strDatabaseName)
 
                 'Create the IN folder in case it does not exist. If it does exist, then the code does nothing.
                 If Not System.IO.Directory.Exists(fgControl.GetData(count, 7) & fgControl.GetData(count, 2) & "\IN") Then
