@@ -41,7 +41,7 @@ Partial Public NotInheritable Class AutoFilterProcessor
         Dim intNewID As Integer
         Dim strLocalOffice As String
         Dim boolAttachmentFiled As Boolean = False
-        Dim isOpen As Boolean
+        Dim boolFolderFound As Boolean
         Dim olFolder As Object
         Dim i As Object
 
@@ -374,14 +374,14 @@ Partial Public NotInheritable Class AutoFilterProcessor
                     olFolder = CreateObject("Outlook.Application").GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderSentMail)
                     For i = 1 To olFolder.Folders.Count
                         If olFolder.Folders(i).name = "Sent Items Filed" Then
-                            isOpen = True
+                            boolFolderFound = True
                             Exit For
                         End If
                     Next
 
-                    ' isOpen starts False, so the folder is created on the first run and found on
-                    ' later runs.
-                    If isOpen = False Then
+                    ' boolFolderFound starts False, so the folder is created on the first run and
+                    ' found on later runs.
+                    If boolFolderFound = False Then
                         'Create Sent Items Filed.
                         olFolder.Folders.Add("Sent Items Filed")
                     End If
